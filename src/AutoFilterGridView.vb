@@ -5,6 +5,8 @@ Imports System.Web.UI
 Imports System.Web
 Imports System.Collections.Generic
 
+<Assembly: WebResource("MyCustomControls.AutoFilterGridView.js", "text/javascript")>
+
 <ToolboxData("<{0}:AutoFilterGridView runat=""server""></{0}:AutoFilterGridView>")> _
 Public Class AutoFilterGridView
     Inherits GridView
@@ -289,7 +291,7 @@ Public Class AutoFilterGridView
     Private Sub FilterTheData()
         Dim ls As New System.Web.UI.LosFormatter
         Filters = DirectCast(ls.Deserialize(ViewState("CustomGridFilters")), List(Of FilterInfo))
-        Using ds As SqlDataSource = CType(DataSourceObject, SqlDataSource)
+        Using ds As SqlDataSource = If(TryCast(DataSourceObject, SqlDataSource), New SqlDataSource)
             Dim FilterExpressions As New List(Of String)
             With ds
                 .FilterParameters.Clear()
@@ -327,6 +329,9 @@ Public Class AutoFilterGridView
                 Next
                 .FilterExpression = String.Join(" AND ", FilterExpressions.ToArray)
                 .DataBind()
+                If TypeOf DataSource Is System.Data.DataTable Then
+                    CType(DataSource, System.Data.DataTable).DefaultView.RowFilter = String.Format(System.Globalization.CultureInfo.InvariantCulture, .FilterExpression, .FilterParameters.GetValues(Context, Me).Values.Cast(Of Object).ToArray)
+                End If
             End With
             DataBind()
         End Using
