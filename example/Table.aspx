@@ -1,4 +1,4 @@
-<%@ Page Inherits="Example.TablePage" %>
+<%@ Page Inherits="Example.TablePage" Culture="en-GB" %>
 <%@ Register Assembly="MyCustomControls" Namespace="MyCustomControls" TagPrefix="cc" %>
 <!DOCTYPE html>
 <html>

@@ -290,7 +290,7 @@ Public Class AutoFilterGridView
 
     Private Sub FilterTheData()
         Dim ls As New System.Web.UI.LosFormatter
-        Filters = DirectCast(ls.Deserialize(ViewState("CustomGridFilters")), List(Of FilterInfo))
+        Filters = If(DirectCast(ls.Deserialize(CStr(ViewState("CustomGridFilters"))), List(Of FilterInfo)), New List(Of FilterInfo))
         Using ds As SqlDataSource = If(TryCast(DataSourceObject, SqlDataSource), New SqlDataSource)
             Dim FilterExpressions As New List(Of String)
             With ds
@@ -304,10 +304,16 @@ Public Class AutoFilterGridView
                     Dim fp As New Parameter(f.Name)
                     With fp
                         .Type = Type.GetTypeCode(f.DataFieldType)
-                        .DefaultValue = Page.Request(f.Name)
+                        Try
+                            .DefaultValue = Convert.ToString(Convert.ChangeType(Page.Request(f.Name), .Type, System.Globalization.CultureInfo.InvariantCulture))
+                        Catch ex As FormatException
+                            Continue For
+                        Catch ex As OverflowException
+                            Continue For
+                        End Try
                         If .Type() = TypeCode.DateTime AndAlso _
                         System.Text.RegularExpressions.Regex.IsMatch(f.Name, "^filter2_") AndAlso _
-                        System.Text.RegularExpressions.Regex.IsMatch(.DefaultValue, "^((0?[1-9]|1[012])[- /.](0?[1-9]|[12][0-9]|3[01])[- /.](19|20)[0-9]{2})?$") Then
+                        System.Text.RegularExpressions.Regex.IsMatch(Page.Request(f.Name), "^((0?[1-9]|1[012])[- /.](0?[1-9]|[12][0-9]|3[01])[- /.](19|20)[0-9]{2})?$") Then
                             .DefaultValue = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Day, 1, DateTime.Parse(.DefaultValue)))
                         End If
                     End With
@@ -323,7 +329,7 @@ Public Class AutoFilterGridView
                             FilterExpressions.Add(f.DataFieldName & f.Operator & "#{" & (.FilterParameters.Count - 1).ToString & "}#")
 
                         Case Else
-                            fp.DefaultValue = fp.DefaultValue.Replace("'", "''")
+                            fp.DefaultValue = System.Text.RegularExpressions.Regex.Replace(fp.DefaultValue.Replace("'", "''"), "[\[\]*%]", "[$0]")
                             FilterExpressions.Add(f.DataFieldName & " " & f.Operator & " '%{" & (.FilterParameters.Count - 1).ToString & "}%'")
                     End Select
                 Next

@@ -98,6 +98,11 @@ Public Class ExampleSiteTests
         Press("Filter")
         Assert.Equal({"Apple", "Baker's bread"}, Column(2))
         Assert.Equal("01/15/2024", Box("filter2_Added").GetAttribute("value"))
+
+        Box("filter2_Added").Clear()
+        Box("filter_Name").SendKeys("*")
+        Press("Filter")
+        Assert.Empty(Column(2))
     End Sub
 
     <Fact>
@@ -148,11 +153,19 @@ Public Class ExampleSiteTests
         Open("Table.aspx")
         Assert.Equal("contains|min max|min max|Filter Clear", FilterRow())
         Box("filter_Customer").SendKeys("l")
+        Box("filter1_Items").SendKeys("abc")
         Box("filter2_Shipped").SendKeys("01/10/2024")
         Press("Filter")
         Assert.Equal({"Alan"}, Column(1))
 
         Press("Clear")
         Assert.Equal({"Ada", "Grace", "Alan", "Linus"}, Column(1))
+    End Sub
+
+    <Fact>
+    Public Sub GridOverAnotherSourcePostsBack()
+        Open("Xml.aspx")
+        Press("Refresh")
+        Assert.Equal({"Emma", "Persuasion"}, Column(1))
     End Sub
 End Class
