@@ -24,15 +24,15 @@ Public Class AutoFilterGridView
     <DefaultValue(False)> _
     <Description("Add filters the gridview.")> _
     <Category("Behavior")> _
-    Public Property IncludeFilters() As [Boolean]
+    Public Property IncludeFilters() As Boolean
         Get
             Dim s As String = CStr(ViewState("IncludeFilters"))
             If String.IsNullOrEmpty(s) Then
                 Return False
             End If
-            Return DirectCast(ViewState("IncludeFilters"), [Boolean])
+            Return DirectCast(ViewState("IncludeFilters"), Boolean)
         End Get
-        Set(ByVal value As [Boolean])
+        Set(ByVal value As Boolean)
             ViewState("IncludeFilters") = value
         End Set
     End Property
@@ -54,15 +54,15 @@ Public Class AutoFilterGridView
     <Description("Basic client validation on filters")> _
      <Category("Behavior")> _
      <DefaultValue(True)> _
-    Public Property ClientValidateFilters() As [Boolean]
+    Public Property ClientValidateFilters() As Boolean
         Get
             Dim c As String = CStr(ViewState("ClientValidateFilters"))
             If String.IsNullOrEmpty(c) Then
                 Return True
             End If
-            Return DirectCast(ViewState("ClientValidateFilters"), [Boolean])
+            Return DirectCast(ViewState("ClientValidateFilters"), Boolean)
         End Get
-        Set(ByVal value As [Boolean])
+        Set(ByVal value As Boolean)
             ViewState("ClientValidateFilters") = value
         End Set
     End Property
@@ -215,7 +215,7 @@ Public Class AutoFilterGridView
                         Filters.Add(New FilterInfo With {.Name = sel.Attributes("name"), .DataFieldType = DataFieldType, .DataFieldName = DataFieldName, .Operator = "="})
                     End Using
                 End If
-            Case System.TypeCode.Byte, System.TypeCode.Decimal, System.TypeCode.Double, System.TypeCode.Int16, System.TypeCode.Int32, System.TypeCode.Int64, System.TypeCode.SByte, System.TypeCode.[Single], System.TypeCode.UInt16, System.TypeCode.UInt32, System.TypeCode.UInt64
+            Case System.TypeCode.Byte, System.TypeCode.Decimal, System.TypeCode.Double, System.TypeCode.Int16, System.TypeCode.Int32, System.TypeCode.Int64, System.TypeCode.SByte, System.TypeCode.Single, System.TypeCode.UInt16, System.TypeCode.UInt32, System.TypeCode.UInt64
                 Dim minmax() As String = {"min", "max", ">=", "<="}
                 For i As Integer = 1 To 2
                     Using ictl As New HtmlGenericControl("input")
@@ -238,7 +238,7 @@ Public Class AutoFilterGridView
                                 Case System.TypeCode.UInt16, System.TypeCode.UInt32, System.TypeCode.UInt64
                                     'validate unsigned digit or blank
                                     ictl.Attributes.Add("onblur", "ValidateAutoFilter(this,/^(\d+)?$/)")
-                                Case System.TypeCode.[Single], System.TypeCode.[Double], System.TypeCode.Decimal
+                                Case System.TypeCode.Single, System.TypeCode.Double, System.TypeCode.Decimal
                                     ictl.Attributes.Add("onblur", "ValidateAutoFilter(this,/^([-+]?[0-9]*\.?[0-9]+)?$/)")
                             End Select
                         End If
@@ -322,7 +322,7 @@ Public Class AutoFilterGridView
                         Case System.TypeCode.Boolean
                             FilterExpressions.Add(f.DataFieldName & f.Operator & " '{" & (.FilterParameters.Count - 1).ToString & "}'")
 
-                        Case System.TypeCode.Byte, System.TypeCode.Decimal, System.TypeCode.Double, System.TypeCode.Int16, System.TypeCode.Int32, System.TypeCode.Int64, System.TypeCode.SByte, System.TypeCode.[Single], System.TypeCode.UInt16, System.TypeCode.UInt32, System.TypeCode.UInt64
+                        Case System.TypeCode.Byte, System.TypeCode.Decimal, System.TypeCode.Double, System.TypeCode.Int16, System.TypeCode.Int32, System.TypeCode.Int64, System.TypeCode.SByte, System.TypeCode.Single, System.TypeCode.UInt16, System.TypeCode.UInt32, System.TypeCode.UInt64
                             FilterExpressions.Add(f.DataFieldName & f.Operator & "{" & (.FilterParameters.Count - 1).ToString & "}")
 
                         Case System.TypeCode.DateTime
