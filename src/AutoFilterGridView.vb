@@ -123,7 +123,7 @@ Public Class AutoFilterGridView
                 GetType(System.Web.UI.WebControls.BoundField).IsAssignableFrom(col.GetType) _
                 AndAlso Not String.IsNullOrEmpty(CType(Me.Columns(ctr - 1), BoundField).DataField) Then
                 Using c As New TableHeaderCell
-                    AddFilterControls(c, cols(CType(Me.Columns(ctr - 1), BoundField).DataField.ToString()).DataType, CType(Me.Columns(ctr - 1), BoundField).DataField.ToString(), col.GetType)
+                    AddFilterControls(c, cols(CType(Me.Columns(ctr - 1), BoundField).DataField).DataType, CType(Me.Columns(ctr - 1), BoundField).DataField, col.GetType)
                     c.CssClass = "filterHeader"
                     gvr.Cells.Add(c)
                 End Using
@@ -311,7 +311,7 @@ Public Class AutoFilterGridView
                         Catch ex As OverflowException
                             Continue For
                         End Try
-                        If .Type() = TypeCode.DateTime AndAlso _
+                        If .Type = TypeCode.DateTime AndAlso _
                         System.Text.RegularExpressions.Regex.IsMatch(f.Name, "^filter2_") AndAlso _
                         System.Text.RegularExpressions.Regex.IsMatch(Page.Request(f.Name), "^((0?[1-9]|1[012])[- /.](0?[1-9]|[12][0-9]|3[01])[- /.](19|20)[0-9]{2})?$") Then
                             .DefaultValue = DateAdd(DateInterval.Second, -1, DateAdd(DateInterval.Day, 1, DateTime.Parse(.DefaultValue)))
